@@ -1053,7 +1053,7 @@ ExitLoop:
         Dim sl As Integer
         sl = FileName.Length - 1
         While (sl >= 1)
-            If FileName(sl) = "\" Then Exit While
+            If FileName(sl) = IO.Path.DirectorySeparatorChar Then Exit While
             sl = sl - 1
 
         End While

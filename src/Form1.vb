@@ -116,7 +116,7 @@ Public Class Form1
 
         End With
         'search all tabs to delete warning "no file loaded" tab
-        For Each tab In TabControl1.TabPages
+        For Each tab As TabPage In TabControl1.TabPages
             If (tab.Text = "Empty") Then
                 tab.Dispose()
             End If
@@ -254,7 +254,7 @@ Public Class Form1
         filestring = OpenFileDialog1.FileName
         'find out start location from file name and file name
         For i = filestring.Length - 1 To 1 Step -1
-            If filestring(i) = "\" Then
+            If filestring(i) = IO.Path.DirectorySeparatorChar Then
                 Exit For
             End If
         Next
@@ -692,7 +692,7 @@ Public Class Form1
             'find out start location from file name and file name
             s = SaveFileDialog1.FileName
             For i = s.Length - 1 To 1 Step -1
-                If s(i) = "\" Then
+                If s(i) = IO.Path.DirectorySeparatorChar Then
                     Exit For
                 End If
             Next
@@ -1028,7 +1028,7 @@ Public Class Form1
                 'month
                 dbf_file_bytes(2) = Month(Now)
                 'day 
-                dbf_file_bytes(3) = Day(Now)
+                dbf_file_bytes(3) = DateAndTime.Day(Now)
                 'next 4 bytes are the record count, written after all records are processed
                 dbf_file_index = 8
                 ' The stored header length includes the terminator byte, giving 449 in the

@@ -1,0 +1,39 @@
+''' <summary>
+''' Each test starts the program's main window afresh in the working folder that run.sh prepares,
+''' with no settings saved and every dialog new.
+''' </summary>
+Public MustInherit Class ProgramTest
+    Implements IDisposable
+
+    Public Shared ReadOnly Top As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../.."))
+    Public Shared ReadOnly Work As String = Path.Combine(Top, "run")
+
+    Protected Sub New()
+        Directory.SetCurrentDirectory(Work)
+        If Directory.Exists(app_data_files_location) Then Directory.Delete(app_data_files_location, True)
+        Forget()
+        Run(Sub()
+                For Each p In GetType(MyProject.MyForms).GetProperties.Where(Function(x) GetType(Form).IsAssignableFrom(x.PropertyType))
+                    p.SetValue(MyProject.Forms, Nothing)
+                Next
+                MyProject.Forms.Form1.Show()
+            End Sub)
+    End Sub
+
+    Friend ReadOnly Property Forms As MyProject.MyForms
+        Get
+            Return MyProject.Forms
+        End Get
+    End Property
+
+    ''' <summary>Writes a data file in the working folder and returns its full path.</summary>
+    Protected Function DataFile(ByVal name As String, ByVal ParamArray lines() As String) As String
+        Dim file As String = Path.Combine(Work, name)
+        IO.File.WriteAllLines(file, lines)
+        Return file
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Run(Sub() MyProject.Forms.Form1.Close())
+    End Sub
+End Class
