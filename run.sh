@@ -3,7 +3,7 @@
 # stand-ins of stubs/ going: a socat cable whose program end is /dev/ttyUSB0, the instrument
 # stand-in at its other end, and the Windows tools that Firmware_Update starts.
 #   ./run.sh                            starts the program (under Xvfb when no display is set)
-#   ./run.sh test                       builds and runs every test
+#   ./run.sh test [dotnet test options] builds and runs every test
 #   INSTRUMENT_DATA=<file> ./run.sh     loads the instrument stand-in's memory from another file
 set -u
 top=$(cd "$(dirname "$0")" && pwd)
@@ -34,7 +34,7 @@ trap 'kill $instrument $cable 2>/dev/null' EXIT
 cd "$run"
 if [ "${1:-}" = test ]; then
   DOTNET_CLI_HOME=$HOME NUGET_PACKAGES=${NUGET_PACKAGES:-$HOME/.nuget/packages} HOME=$top/stubs/home \
-    timeout 1200 xvfb-run -a -s "-screen 0 1280x1024x24" dotnet test "$top/tests/Lordavio.Tests.vbproj" --no-build
+    timeout 1200 xvfb-run -a -s "-screen 0 1280x1024x24" dotnet test "$top/tests/Lordavio.Tests.vbproj" --no-build "${@:2}"
 elif [ -n "${DISPLAY:-}" ]; then
   HOME=$top/stubs/home mono "$top/src/bin/Debug/net48/Lordavio.exe"
 else

@@ -10,7 +10,10 @@ Public MustInherit Class ProgramTest
 
     Protected Sub New()
         Directory.SetCurrentDirectory(Work)
-        If Directory.Exists(app_data_files_location) Then Directory.Delete(app_data_files_location, True)
+        ' Here the settings folder and each settings file beside it are plain names in Work.
+        For Each saved In Directory.GetFileSystemEntries(Work, app_data_files_location & "*")
+            If Directory.Exists(saved) Then Directory.Delete(saved) Else File.Delete(saved)
+        Next
         Forget()
         Run(Sub()
                 For Each p In GetType(MyProject.MyForms).GetProperties.Where(Function(x) GetType(Form).IsAssignableFrom(x.PropertyType))

@@ -14,6 +14,7 @@ Module Ui
     Private answered As New HashSet(Of Form)
     Public Messages As New List(Of String)
     Public Unexpected As New List(Of String)
+    Private failures As New List(Of Exception)
 
     Private Sub Start()
         Dim ready As New ManualResetEvent(False)
@@ -44,6 +45,7 @@ Module Ui
                                              End Try
                                          End Sub)
         If Not result.AsyncWaitHandle.WaitOne(seconds * 1000) Then Throw New TimeoutException("the UI did not finish")
+        If failures.Count > 0 Then failure = failures(0)
         If failure IsNot Nothing Then Throw New Exception("UI work failed", failure)
         Assert.Empty(Unexpected)
     End Sub
@@ -60,6 +62,7 @@ Module Ui
         End SyncLock
         Messages.Clear()
         Unexpected.Clear()
+        failures.Clear()
     End Sub
 
     Public Sub Answer(ByVal ParamArray steps() As Action(Of Form))
@@ -112,9 +115,15 @@ Module Ui
                 Messages.Add(Field(f, "msgbox_text"))
                 Click(CType(Field(f, "buttons"), Button())(0))
             ElseIf answers.Count > 0 Then
-                SyncLock answers
-                    answers.Dequeue()(f)
-                End SyncLock
+                ' A failed answer closes its dialog, so the program goes on and the test reports it.
+                Try
+                    SyncLock answers
+                        answers.Dequeue()(f)
+                    End SyncLock
+                Catch ex As Exception
+                    failures.Add(ex)
+                    f.DialogResult = DialogResult.Cancel
+                End Try
             Else
                 Unexpected.Add(f.Text)
                 f.DialogResult = DialogResult.Cancel
