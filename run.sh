@@ -15,9 +15,11 @@ for project in src/Lordavio.vbproj stubs/Instrument/Instrument.vbproj tests/Lord
   timeout 600 dotnet build "$project" -nologo -v q || exit 1
 done
 
-# The program names its tools bin\unzip.exe, CMD.EXE and BIN\CLRFU.EXE.
+# The program names its tools bin\unzip.exe, CMD.EXE and BIN\CLRFU.EXE. Mono's Shell runs
+# bin\unzip.exe as bin/unzip.exe, but only when a file of the literal name is executable too.
 mkdir -p "$run"
 ln -sfn "$top/stubs/BIN" "$run/BIN"
+ln -sfn "$top/stubs/bin" "$run/bin"
 ln -sf "$top/stubs/bin/unzip.exe" "$run/bin\\unzip.exe"
 export PATH="$top/stubs/cmd:$PATH"
 

@@ -56,4 +56,57 @@ Public Class InstrumentTests
             End Sub)
         Assert.Equal({"command Clear Memory", "command TRANSFER ALL"}, Sent.Skip(Sent.Length - 2))
     End Sub
+
+    ''' <summary>Starts the Firmware Update dialog from Form1, selects the zip and presses Update.</summary>
+    Private Function Update_Firmware(ByVal zip As String) As String
+        port2use = "/dev/ttyUSB0"
+        Answer(Sub(f)
+               End Sub, Choose(zip))
+        Dim shown = Begin(Sub() Forms.Form1.Button3.PerformClick())
+        Run(Sub() Forms.Firmware_Update.Button3.PerformClick())
+        Run(Sub() Forms.Firmware_Update.Button2.PerformClick(), 120)
+        Dim text As String = Run(Function() Forms.Firmware_Update.RichTextBox1.Text)
+        Run(Sub() Forms.Firmware_Update.Button1.PerformClick())
+        Wait(shown)
+        Return text
+    End Function
+
+    <Fact>
+    Public Sub Firmware_Update_Sends_Each_Display_File_And_Runs_The_Loader()
+        Dim zip = Path.Combine(Top, "stubs/Instrument/sample_firmware.zip")
+        Dim before = File.ReadAllLines(Path.Combine(Work, "instrument.log")).Length
+        Dim text = Update_Firmware(zip)
+
+        Assert.Contains("Old Firmware=Instrument stand-in v1.0", text)
+        Assert.Matches("Updating 2 Files, 494 bytes\nSending File 0 - 300 bytes \.\.\.\nSending File 1 - 100 bytes \.\n\nFinished Updating Display Code", text)
+        Assert.Contains("Upgrading From Instrument stand-in v1.0", text)
+        Assert.EndsWith("Finished.", text)
+        Assert.StartsWith("Firmware update complete.", Messages.Last)
+
+        Dim pdb() As Byte
+        Using archive = IO.Compression.ZipFile.OpenRead(zip), stream As New MemoryStream
+            archive.GetEntry("sample_firmware.pdb").Open().CopyTo(stream)
+            pdb = stream.ToArray
+        End Using
+        Dim pieces = {pdb.Skip(94).Take(300).ToArray, pdb.Skip(394).ToArray}
+        Dim expected = pieces.Select(Function(p, i) String.Format("file {0}: {1} bytes, CRC {2:X4}", i, p.Length, Run(Function() Forms.Firmware_Update.calcrc(p, p.Length)))).ToList
+        expected.Add("display code received: 2 files")
+        Dim received = File.ReadAllLines(Path.Combine(Work, "instrument.log")).Skip(before).Where(Function(l) Not l.StartsWith("command ")).ToArray
+        Assert.Equal(expected, received)
+    End Sub
+
+    <Fact>
+    Public Sub Firmware_Update_Refuses_A_Display_File_Shorter_Than_Its_Table()
+        Dim zip = Path.Combine(Work, "bad.zip")
+        File.Delete(zip)
+        Using archive = IO.Compression.ZipFile.Open(zip, IO.Compression.ZipArchiveMode.Create), entry = archive.CreateEntry("bad.pdb").Open()
+            Dim pdb(79) As Byte
+            pdb(77) = 50
+            entry.Write(pdb, 0, pdb.Length)
+        End Using
+        Update_Firmware(zip)
+        Assert.Contains("Invalid display file: bad.pdb", Messages)
+        Dim port As IO.Ports.SerialPort = GetType(Firmware_Update).GetField("_serialPort", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing)
+        Assert.False(port.IsOpen)
+    End Sub
 End Class

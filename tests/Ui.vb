@@ -33,21 +33,27 @@ Module Ui
         ready.WaitOne()
     End Sub
 
-    ''' <summary>Runs work on the UI thread and waits for it, dialogs and all.</summary>
-    Public Sub Run(ByVal work As Action, Optional ByVal seconds As Integer = 60)
+    ''' <summary>Starts work on the UI thread, for a dialog that the test then uses itself.</summary>
+    Public Function Begin(ByVal work As Action) As IAsyncResult
         If ui_thread Is Nothing Then Start()
-        Dim failure As Exception = Nothing
-        Dim result = invoker.BeginInvoke(Sub()
-                                             Try
-                                                 work()
-                                             Catch ex As Exception
-                                                 failure = ex
-                                             End Try
-                                         End Sub)
-        If Not result.AsyncWaitHandle.WaitOne(seconds * 1000) Then Throw New TimeoutException("the UI did not finish")
-        If failures.Count > 0 Then failure = failures(0)
-        If failure IsNot Nothing Then Throw New Exception("UI work failed", failure)
+        Return invoker.BeginInvoke(Sub()
+                                       Try
+                                           work()
+                                       Catch ex As Exception
+                                           failures.Add(ex)
+                                       End Try
+                                   End Sub)
+    End Function
+
+    ''' <summary>Waits for work begun on the UI thread, dialogs and all.</summary>
+    Public Sub Wait(ByVal started As IAsyncResult, Optional ByVal seconds As Integer = 60)
+        If Not started.AsyncWaitHandle.WaitOne(seconds * 1000) Then Throw New TimeoutException("the UI did not finish")
+        If failures.Count > 0 Then Throw New Exception("UI work failed", failures(0))
         Assert.Empty(Unexpected)
+    End Sub
+
+    Public Sub Run(ByVal work As Action, Optional ByVal seconds As Integer = 60)
+        Wait(Begin(work), seconds)
     End Sub
 
     Public Function Run(Of T)(ByVal work As Func(Of T)) As T
