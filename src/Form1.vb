@@ -796,17 +796,17 @@ Public Class Form1
                         StatusLabel.Text = "Processing Record " & t.ToString()
                         StatusLabel.Update()
                         mycolor = 0
-                        ' Column 2 decides whether a row gets a placemark. An empty cell, a
+                        ' The latitude decides whether a row gets a placemark. An empty cell, a
                         ' numeric zero, or one of the two zero-position texts skips it. Any other
                         ' text that is not a number counts as present.
                         castedstring = 0                                        'skip record if field is not present or not a number
-                        If row.Cells(2).Value.ToString.Length > 0 Then                 'in case cell is empty
+                        If row.Cells(LATITUDE_COLUMN).Value.ToString.Length > 0 Then                 'in case cell is empty
                             Try
-                                castedstring = CDbl(row.Cells(2).Value)
+                                castedstring = CDbl(row.Cells(LATITUDE_COLUMN).Value)
                             Catch ex As Exception
-                                If row.Cells(2).Value.ToString.Contains("0  0.0000'") Then
+                                If row.Cells(LATITUDE_COLUMN).Value.ToString.Contains("0  0.0000'") Then
                                     castedstring = 0
-                                ElseIf row.Cells(2).Value.ToString.Contains("0 00' 0.00") Then
+                                ElseIf row.Cells(LATITUDE_COLUMN).Value.ToString.Contains("0 00' 0.00") Then
                                     castedstring = 0
                                 Else
                                     castedstring = 1
@@ -838,9 +838,7 @@ Public Class Form1
 
                                     'write description
                                     mystream.WriteLine("    <description>")
-                                    ' This first description line has no "=" between header and
-                                    ' value, unlike the lines after it.
-                                    mystream.WriteLine("     " & columnheaderage(col) & row.Cells(col).Value)
+                                    mystream.WriteLine("     " & columnheaderage(col) & "=" & row.Cells(col).Value)
                                 ElseIf col = 1 Then               'value compared with the threshold
                                     If Not IsNothing(row.Cells(col).Value) Then
                                         If row.Cells(col).Value.ToString <> "" Then

@@ -13,6 +13,8 @@ Public Class KML_Options
         End If
 
         Dim sw As IO.StreamWriter = New IO.StreamWriter(app_data_files_location & "\kml_options.txt")
+        ' Lines end in CR LF on every system, since the readers split the values at vbNewLine.
+        sw.NewLine = vbCrLf
         If CheckBox1.Checked = True Then
             sw.WriteLine("KML_GPS_ACCURACY=1")
         Else

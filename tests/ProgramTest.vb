@@ -15,6 +15,11 @@ Public MustInherit Class ProgramTest
             If Directory.Exists(saved) Then Directory.Delete(saved) Else File.Delete(saved)
         Next
         Forget()
+        Start_Program()
+    End Sub
+
+    ''' <summary>Disposes every form and starts the main window again, as a new start of the program does.</summary>
+    Protected Sub Start_Program()
         Run(Sub()
                 For Each p In GetType(MyProject.MyForms).GetProperties.Where(Function(x) GetType(Form).IsAssignableFrom(x.PropertyType))
                     p.SetValue(MyProject.Forms, Nothing)
