@@ -34,13 +34,18 @@ instrument=$!
 trap 'kill $instrument $cable 2>/dev/null' EXIT
 
 cd "$run"
+# About one Mono start in 30 fails with "Could not open display"; one more try then.
 if [ "${1:-}" = test ]; then
-  DOTNET_CLI_HOME=$HOME NUGET_PACKAGES=${NUGET_PACKAGES:-$HOME/.nuget/packages} HOME=$top/stubs/home \
-    timeout 1200 xvfb-run -a -s "-screen 0 1280x1024x24" dotnet test "$top/tests/Lordavio.Tests.vbproj" --no-build "${@:2}"
+  for try in 1 2; do
+    DOTNET_CLI_HOME=$HOME NUGET_PACKAGES=${NUGET_PACKAGES:-$HOME/.nuget/packages} HOME=$top/stubs/home \
+      timeout 1200 xvfb-run -a -s "-screen 0 1280x1024x24" dotnet test "$top/tests/Lordavio.Tests.vbproj" --no-build "${@:2}" 2>&1 | tee "$run/test.log"
+    status=${PIPESTATUS[0]}
+    grep -q "Could not open display" "$run/test.log" || break
+  done
+  exit "$status"
 elif [ -n "${DISPLAY:-}" ]; then
   HOME=$top/stubs/home mono "$top/src/bin/Debug/net48/Lordavio.exe"
 else
-  # About one start in 30 fails with "Could not open display"; one more try then.
   for try in 1 2; do
     HOME=$top/stubs/home xvfb-run -a -s "-screen 0 1280x1024x24" mono "$top/src/bin/Debug/net48/Lordavio.exe" 2> "$run/errors.log" && break
     grep -q "Could not open display" "$run/errors.log" || { cat "$run/errors.log" >&2; break; }
