@@ -117,7 +117,7 @@ Module Ui
                          RemoveHandler f.VisibleChanged, closed
                      End Sub
             AddHandler f.VisibleChanged, closed
-            If TypeOf f Is Form AndAlso f.GetType.Name = "MessageBoxForm" Then
+            If f.GetType.Name = "MessageBoxForm" Then
                 Messages.Add(Field(f, "msgbox_text"))
                 Click(CType(Field(f, "buttons"), Button())(0))
             ElseIf answers.Count > 0 Then
