@@ -293,6 +293,7 @@ Public Class Form1
                     End If
 
                 Loop
+                mysr.Close()                  'release the file, so it can be saved over
 
                 ParseHeaderandRecords(mydata)                                           'parses filestring and extracts all fields
 

@@ -53,7 +53,10 @@ Public Class ExportTests
                 Forms.Form1.Button4.PerformClick()
                 Forms.Form1.Button9.PerformClick()
             End Sub)
-        Dim saved = Save_As("records-out.csv", 1)
+        ' Saved over the file just opened, as the save dialog's replace question allows.
+        Dim saved = records
+        Answer(Choose(saved, 1))
+        Run(Sub() Forms.Form1.Button5.PerformClick())
         Dim written = Rows()
 
         Dim lines = File.ReadAllLines(saved)
