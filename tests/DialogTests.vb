@@ -37,7 +37,7 @@ Public Class DialogTests
     <Fact>
     Public Sub Csv_Options_Choose_How_A_File_Splits()
         Dim mixed = DataFile("mixed.csv", "1;2;3", "4,5,6")
-        Dim second_cells = Function() Forms.Form1.TabControl1.SelectedTab.Controls.OfType(Of DataGridView).First.Rows.Cast(Of DataGridViewRow).Select(Function(r) r.Cells(1).Value).ToArray
+        Dim second_cells = Function() Grid.Rows.Cast(Of DataGridViewRow).Select(Function(r) r.Cells(1).Value).ToArray
         Answer(Sub(f)
                    Assert.True(Forms.CSV_Options.RadioButton1.Checked)
                    Forms.CSV_Options.RadioButton3.Checked = True

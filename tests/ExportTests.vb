@@ -13,7 +13,7 @@ Public Class ExportTests
         "4,2.9,88.76,0.2,0.3,0.31,2026-05-04 10:30:00,No Fix,22,44,0 00' 0.00N,0 00' 0.00E,0")
 
     Private Function Rows() As Object()()
-        Return Run(Function() Forms.Form1.TabControl1.SelectedTab.Controls.OfType(Of DataGridView).First.Rows.Cast(Of DataGridViewRow).Select(Function(r) r.Cells.Cast(Of DataGridViewCell).Select(Function(c) c.Value).ToArray).ToArray)
+        Return Run(Function() Grid.Rows.Cast(Of DataGridViewRow).Select(Function(r) r.Cells.Cast(Of DataGridViewCell).Select(Function(c) c.Value).ToArray).ToArray)
     End Function
 
     ''' <summary>Opens the records through Open File, then saves them through Save File.</summary>

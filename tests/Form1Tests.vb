@@ -21,7 +21,7 @@ Public Class Form1Tests
         Answer(Choose(file))
         Run(Sub() Forms.Form1.Button4.PerformClick())
         Run(Sub()
-                Dim grid As DataGridView = Forms.Form1.TabControl1.SelectedTab.Controls("MainDataGrid")
+                Dim grid = Me.Grid
                 Assert.Equal("survey.csv", Forms.Form1.TabControl1.SelectedTab.Text)
                 Assert.Equal(2, grid.Rows.Count)
                 Assert.Equal(3.1, grid.Rows(0).Cells(1).Value)

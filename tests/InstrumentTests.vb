@@ -6,14 +6,19 @@
 Public Class InstrumentTests
     Inherits ProgramTest
 
+    ''' <summary>What the instrument stand-in has logged: the commands it was sent and the files it received.</summary>
+    Private Function Instrument_Log() As String()
+        Return File.ReadAllLines(Path.Combine(Work, "instrument.log"))
+    End Function
+
     Private Function Sent() As String()
-        Return File.ReadAllLines(Path.Combine(Work, "instrument.log")).Where(Function(l) l.StartsWith("command ")).ToArray
+        Return Instrument_Log.Where(Function(l) l.StartsWith("command ")).ToArray
     End Function
 
     Private Function Downloaded() As DataGridView
         Forms.Form1.Download_Data_Button.PerformClick()
         Assert.Equal("Downloaded Data File", Forms.Form1.TabControl1.SelectedTab.Text)
-        Return Forms.Form1.TabControl1.SelectedTab.Controls("MainDataGrid")
+        Return Grid()
     End Function
 
     <Fact>
@@ -74,7 +79,7 @@ Public Class InstrumentTests
     <Fact>
     Public Sub Firmware_Update_Sends_Each_Display_File_And_Runs_The_Loader()
         Dim zip = Path.Combine(Top, "stubs/Instrument/sample_firmware.zip")
-        Dim before = File.ReadAllLines(Path.Combine(Work, "instrument.log")).Length
+        Dim before = Instrument_Log.Length
         Dim text = Update_Firmware(zip)
 
         Assert.Contains("Old Firmware=Instrument stand-in v1.0", text)
@@ -91,7 +96,7 @@ Public Class InstrumentTests
         Dim pieces = {pdb.Skip(94).Take(300).ToArray, pdb.Skip(394).ToArray}
         Dim expected = pieces.Select(Function(p, i) String.Format("file {0}: {1} bytes, CRC {2:X4}", i, p.Length, Run(Function() Forms.Firmware_Update.calcrc(p, p.Length)))).ToList
         expected.Add("display code received: 2 files")
-        Dim received = File.ReadAllLines(Path.Combine(Work, "instrument.log")).Skip(before).Where(Function(l) Not l.StartsWith("command ")).ToArray
+        Dim received = Instrument_Log.Skip(before).Where(Function(l) Not l.StartsWith("command ")).ToArray
         Assert.Equal(expected, received)
     End Sub
 

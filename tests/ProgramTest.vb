@@ -34,6 +34,11 @@ Public MustInherit Class ProgramTest
         End Get
     End Property
 
+    ''' <summary>The grid of the selected tab; call it on the UI thread.</summary>
+    Friend Function Grid() As DataGridView
+        Return Forms.Form1.TabControl1.SelectedTab.Controls("MainDataGrid")
+    End Function
+
     ''' <summary>Writes a data file in the working folder and returns its full path.</summary>
     Protected Function DataFile(ByVal name As String, ByVal ParamArray lines() As String) As String
         Dim file As String = Path.Combine(Work, name)
