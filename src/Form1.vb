@@ -117,7 +117,7 @@ Public Class Form1
         End With
         'search all tabs to delete warning "no file loaded" tab
         For Each tab As TabPage In TabControl1.TabPages
-            If (tab.Text = "Empty") Then
+            If (tab.Text = "Empty") Or (tab.Text = "vacio") Then
                 tab.Dispose()
             End If
         Next
@@ -619,7 +619,7 @@ Public Class Form1
         Dim delimiter As String                             'either ";" or "," depending on reginal settings
         Dim s As String
         Dim mysettingsfilestring As String
-        Dim mystream As StreamWriter
+        Dim mystream As StreamWriter = Nothing
         Dim mycolor As Integer
         Dim title_column As Integer
         Dim j As Integer                                        'row index for csv export
@@ -801,7 +801,7 @@ Public Class Form1
                         ' numeric zero, or one of the two zero-position texts skips it. Any other
                         ' text that is not a number counts as present.
                         castedstring = 0                                        'skip record if field is not present or not a number
-                        If row.Cells(LATITUDE_COLUMN).Value.ToString.Length > 0 Then                 'in case cell is empty
+                        If Not IsNothing(row.Cells(LATITUDE_COLUMN).Value) AndAlso row.Cells(LATITUDE_COLUMN).Value.ToString.Length > 0 Then                 'in case cell is empty
                             Try
                                 castedstring = CDbl(row.Cells(LATITUDE_COLUMN).Value)
                             Catch ex As Exception
@@ -990,6 +990,9 @@ Public Class Form1
                     StatusLabel.Update()
                 Catch ex As Exception
                     MsgBox("Row=" & t & " Index=" & secret_command_index & " " & ex.Message)
+                    If Not IsNothing(mystream) Then
+                        mystream.Close()
+                    End If
                 End Try
             ElseIf SaveFileDialog1.FilterIndex = 5 Then  ' then process shape file;  currently writes a shape file only with point features.
 
@@ -1125,7 +1128,7 @@ Public Class Form1
                     ' Column 10 decides whether a row is written. An empty cell, a numeric zero,
                     ' or one of the two zero-position texts skips the row. Any other text that is
                     ' not a number counts as present.
-                    If row.Cells(10).Value.ToString.Length > 0 Then                 'in case cell is empty
+                    If Not IsNothing(row.Cells(10).Value) AndAlso row.Cells(10).Value.ToString.Length > 0 Then                 'in case cell is empty
                         Try
                             num2 = CDbl(row.Cells(10).Value)
                         Catch ex As Exception

@@ -70,6 +70,7 @@ Public Class ExportTests
 
     <Fact>
     Public Sub Kml_Export_Places_Each_Record_With_A_Fix()
+        File.AppendAllLines(records, {"5,2.9"})             'a short line leaves the position unset
         Set_Kml_Options()
         Dim kml = XDocument.Load(Export("records.kml", 4))
         Assert.Equal("3 Records Written to " & Path.Combine(Work, "records.kml"), Messages.Last)
@@ -91,6 +92,7 @@ Public Class ExportTests
 
     <Fact>
     Public Sub Shapefile_Export_Writes_The_Points_And_Their_Fields()
+        File.AppendAllLines(records, {"5,2.9"})             'a short line leaves the position unset
         Dim shp = File.ReadAllBytes(Export("records.shp", 5))
         Dim shx = File.ReadAllBytes(Path.Combine(Work, "records.shx"))
         Dim dbf = File.ReadAllBytes(Path.Combine(Work, "records.dbf"))

@@ -61,4 +61,23 @@ Public Class Form1Tests
                 End With
             End Sub)
     End Sub
+
+    <Fact>
+    Public Sub Under_A_Spanish_Culture_The_Placeholder_Goes_When_A_File_Opens()
+        Dim file = DataFile("uno.csv", Records.Replace(",", ";"))
+        Answer(Choose(file))
+        Run(Sub()
+                Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+                Try
+                    Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("es-ES")
+                    Forms.Form1 = Nothing
+                    Forms.Form1.Show()
+                    Assert.Equal("vacio", Forms.Form1.TabControl1.SelectedTab.Text)
+                    Forms.Form1.Button4.PerformClick()
+                    Assert.Equal({"uno.csv"}, Forms.Form1.TabControl1.TabPages.Cast(Of TabPage).Select(Function(t) t.Text).ToArray)
+                Finally
+                    Threading.Thread.CurrentThread.CurrentCulture = culture
+                End Try
+            End Sub)
+    End Sub
 End Class
