@@ -184,7 +184,7 @@ Public Class Firmware_Update
             ' The erase count per call is capped at 255 because ErasePIC takes a Byte. With a
             ' 1024-byte erase block, 2 bytes per address and a range of 0x000 to 0x3FF, this gives
             ' 1024 × 2 / 1024 = 2 blocks, and Addr then advances 512 × 2 = 1024.
-            byteToErase = Math.Min(((AddrH - AddrL + 1) * PicBootS.DevBytesPerAddr) / PicBootS.DeviceErsBlock, 255)
+            byteToErase = Math.Min(Math.Ceiling(((AddrH - Addr + 1) * PicBootS.DevBytesPerAddr) / PicBootS.DeviceErsBlock), 255)
             If byteToErase > 255 Then
                 byteToErase = 255
             End If
@@ -314,8 +314,8 @@ Public Class Firmware_Update
     End Function
     ''' <summary>
     ''' Splits an Intel HEX file into three text files: program memory as 256-byte rows, and records
-    ''' whose upper address is 254-255 or 496 as one line each. Returns -1 when validation fails,
-    ''' otherwise 1.
+    ''' whose upper address is 254-255 or 496 as one line each. Returns -1 when validation or the
+    ''' import fails, otherwise 1.
     ''' </summary>
     Public Function ImportP24HEXFile(ByVal InHEXFile As String) As Int16
 
@@ -347,11 +347,11 @@ Public Class Firmware_Update
             Return ret2
         End If
 
-        Try
+        Dim ProgMemWriter As System.IO.StreamWriter = Nothing
+        Dim EEDataWriter As System.IO.StreamWriter = Nothing
+        Dim ConfigWriter As System.IO.StreamWriter = Nothing
 
-            Dim ProgMemWriter As System.IO.StreamWriter
-            Dim EEDataWriter As System.IO.StreamWriter
-            Dim ConfigWriter As System.IO.StreamWriter
+        Try
 
             ProgMemWriter = My.Computer.FileSystem.OpenTextFileWriter((app_data_files_location & "\" & PicBootS.ProgMemFile), False, System.Text.Encoding.ASCII)
             EEDataWriter = My.Computer.FileSystem.OpenTextFileWriter((app_data_files_location & "\" & PicBootS.EEDataFile), False, System.Text.Encoding.ASCII)
@@ -562,6 +562,10 @@ Public Class Firmware_Update
 
         Catch ex As Exception
             MsgBox("Error Reading Hex File")
+            If Not IsNothing(ProgMemWriter) Then ProgMemWriter.Close()
+            If Not IsNothing(EEDataWriter) Then EEDataWriter.Close()
+            If Not IsNothing(ConfigWriter) Then ConfigWriter.Close()
+            ret2 = -1
             Me.Close()
         End Try
 
@@ -800,6 +804,7 @@ ExitLoop:
                 result = WritePIC(PicBootS.PortHandle, bpic, outList(0))
 
                 If result < 0 Then
+                    InReader.Close()
                     Return result
                 End If
 
@@ -809,6 +814,7 @@ ExitLoop:
                         WritePIC_OK = False
                         result = -101
                     Else
+                        InReader.Close()
                         Return result2
                     End If
                 Else
@@ -861,6 +867,7 @@ ExitLoop:
 
         PicAddr = picV.BootAddr 'address skips by 2
         If result < 0 Then
+            VerifyWriteWriter.Close()
             Return result
         Else
             VerifyAbort = True
@@ -896,9 +903,9 @@ ExitLoop:
                                     'Verify failures inside the bootloader range are ignored
 
                                     VerifyWriteWriter.WriteLine("Verify Error at 0x" & Hex(PicAddr) & " should be: 0x" & _
-                                    Hex(outArray(i + 3) * Hex(&H1000000) + outArray(i + 2) * &H10000 + outArray(i + 1) * &H100 + outArray(i)) & _
+                                    Hex(outArray(i + 3) * &H1000000L + outArray(i + 2) * &H10000 + outArray(i + 1) * &H100 + outArray(i)) & _
                                     " but read: 0x" & _
-                                    Hex(DataArray(i + 3) * Hex(&H1000000) + DataArray(i + 2) * &H10000 + DataArray(i + 1) * &H100 + DataArray(i)))
+                                    Hex(DataArray(i + 3) * &H1000000L + DataArray(i + 2) * &H10000 + DataArray(i + 1) * &H100 + DataArray(i)))
                                     VerifyAbort = False
 
                             End Select
@@ -912,9 +919,9 @@ ExitLoop:
                                     'Group 9
                                 Case Else
                                     VerifyWriteWriter.WriteLine("Verify Error at 0x" & Hex(PicAddr) & " should be: 0x" & _
-                                    Hex(outArray(i + 3) * Hex(&H1000000) + outArray(i + 2) * &H10000 + outArray(i + 1) * &H100 + outArray(i)) & _
+                                    Hex(outArray(i + 3) * &H1000000L + outArray(i + 2) * &H10000 + outArray(i + 1) * &H100 + outArray(i)) & _
                                     " but read: 0x" & _
-                                    Hex(DataArray(i + 3) * Hex(&H1000000) + DataArray(i + 2) * &H10000 + DataArray(i + 1) * &H100 + DataArray(i)))
+                                    Hex(DataArray(i + 3) * &H1000000L + DataArray(i + 2) * &H10000 + DataArray(i + 1) * &H100 + DataArray(i)))
                                     VerifyAbort = False
                             End Select
 
@@ -931,9 +938,9 @@ ExitLoop:
                         (DataArray(i + 2) <> outArray(i + 2)) Or _
                         (DataArray(i + 3) <> outArray(i + 3)) Then
                             VerifyWriteWriter.WriteLine("Verify Error at 0x" & Hex(PicAddr) & " should be: 0x" & _
-                            Hex(outArray(i + 3) * Hex(&H1000000) + outArray(i + 2) * &H10000 + outArray(i + 1) * &H100 + outArray(i)) & _
+                            Hex(outArray(i + 3) * &H1000000L + outArray(i + 2) * &H10000 + outArray(i + 1) * &H100 + outArray(i)) & _
                             " but read: 0x" & _
-                            Hex(DataArray(i + 3) * Hex(&H1000000) + DataArray(i + 2) * &H10000 + DataArray(i + 1) * &H100 + DataArray(i)))
+                            Hex(DataArray(i + 3) * &H1000000L + DataArray(i + 2) * &H10000 + DataArray(i + 1) * &H100 + DataArray(i)))
                             VerifyAbort = False
 
                         End If
@@ -1245,8 +1252,8 @@ ExitLoop:
                     Dim confirmation As Byte = _serialPort.ReadByte
 
                     ' A reply of 21 resends the same packet by stepping j back before Next, and
-                    ' one further byte is read and dropped. Confirm_counter is reset only per
-                    ' file, so ten such replies across one file end the packet loop for that file.
+                    ' one further byte is read and dropped. Confirm_counter counts the replies of
+                    ' 21 to one packet, so ten in a row end the packet loop for that file.
                     If confirmation = 21 Then
                         _serialPort.ReadByte()
                         Confirm_counter += 1
@@ -1256,6 +1263,8 @@ ExitLoop:
                         Else
                             j -= 1
                         End If
+                    Else
+                        Confirm_counter = 0
                     End If
 
                 Next
@@ -1382,6 +1391,10 @@ ExitLoop:
 
         Catch ex As Exception
             MsgBox(ex.Message)
+            If _serialPort.IsOpen Then
+                _serialPort.Close()
+            End If
+            Me.Cursor = Cursors.Default
             Exit Sub
         End Try
         Me.Cursor = Cursors.Default

@@ -100,16 +100,43 @@ Public Class InstrumentTests
         Assert.Equal(expected, received)
     End Sub
 
-    <Fact>
-    Public Sub Firmware_Update_Refuses_A_Display_File_Shorter_Than_Its_Table()
-        Dim zip = Path.Combine(Work, "bad.zip")
+    ''' <summary>Writes name.zip in the working folder, holding the display file name.pdb.</summary>
+    Private Function Firmware_Zip(ByVal name As String, ByVal pdb() As Byte) As String
+        Dim zip = Path.Combine(Work, name & ".zip")
         File.Delete(zip)
-        Using archive = IO.Compression.ZipFile.Open(zip, IO.Compression.ZipArchiveMode.Create), entry = archive.CreateEntry("bad.pdb").Open()
-            Dim pdb(79) As Byte
-            pdb(77) = 50
+        Using archive = IO.Compression.ZipFile.Open(zip, IO.Compression.ZipArchiveMode.Create), entry = archive.CreateEntry(name & ".pdb").Open()
             entry.Write(pdb, 0, pdb.Length)
         End Using
-        Update_Firmware(zip)
+        Return zip
+    End Function
+
+    <Fact>
+    Public Sub Firmware_Update_Sends_Again_Each_Packet_That_A_Noisy_Line_Damaged()
+        ' One display file of 1300 bytes, eleven packets, starting after its one table entry.
+        Dim pdb(78 + 8 + 1300 - 1) As Byte
+        pdb(77) = 1
+        pdb(81) = 86
+        For i = 86 To pdb.Length - 1
+            pdb(i) = i Mod 251
+        Next
+        Dim noise = Path.Combine(Work, "instrument-noise")
+        File.WriteAllText(noise, "1")
+        Dim before = Instrument_Log.Length
+        Try
+            Update_Firmware(Firmware_Zip("noisy", pdb))
+        Finally
+            File.Delete(noise)
+        End Try
+        Dim data = pdb.Skip(86).ToArray
+        Assert.Equal({String.Format("file 0: 1300 bytes, CRC {0:X4}", Run(Function() Forms.Firmware_Update.calcrc(data, data.Length)))},
+                     Instrument_Log.Skip(before).Where(Function(l) l.StartsWith("file ")))
+    End Sub
+
+    <Fact>
+    Public Sub Firmware_Update_Refuses_A_Display_File_Shorter_Than_Its_Table()
+        Dim pdb(79) As Byte
+        pdb(77) = 50
+        Update_Firmware(Firmware_Zip("bad", pdb))
         Assert.Contains("Invalid display file: bad.pdb", Messages)
         Dim port As IO.Ports.SerialPort = GetType(Firmware_Update).GetField("_serialPort", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing)
         Assert.False(port.IsOpen)

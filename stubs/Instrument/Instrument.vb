@@ -65,12 +65,16 @@ Module Instrument
 
     ' Takes files as 133-byte packets: 1, block, 255 - block, 128 data bytes, CRC high, CRC low.
     ' Byte 22 ends a file and byte 23 ends the session. While it waits for the first packet it
-    ' sends byte 102 every half second.
+    ' sends byte 102 every half second. A file "instrument-noise" beside the port, holding N,
+    ' stands for a noisy line: the first try of every Nth block of a file arrives damaged.
     Private Sub ReceiveDisplayCode()
         Dim files As New List(Of List(Of Byte))
         Dim current As New List(Of Byte)
         Dim block As Integer = 1
         Dim b As Integer
+        Dim noise_file As String = IO.Path.Combine(IO.Path.GetDirectoryName(port.PortName), "instrument-noise")
+        Dim noise As Integer = If(IO.File.Exists(noise_file), CInt(IO.File.ReadAllText(noise_file)), 0)
+        Dim damaged As Integer = 0
         port.ReadTimeout = 500
         Do
             Try
@@ -89,6 +93,10 @@ Module Instrument
                         packet(i) = port.ReadByte()
                     Next
                     Dim data As Byte() = packet.Skip(2).Take(128).ToArray
+                    If noise > 0 AndAlso block Mod noise = 0 AndAlso damaged <> block Then
+                        damaged = block
+                        data(0) = data(0) Xor 1
+                    End If
                     If packet(0) = (block And 255) AndAlso packet(1) = 255 - packet(0) AndAlso packet(130) * 256 + packet(131) = Crc16(data) Then
                         current.AddRange(data)
                         block += 1
@@ -107,6 +115,7 @@ Module Instrument
                     files.Add(current)
                     current = New List(Of Byte)
                     block = 1
+                    damaged = 0
                     SendByte(6)
                     SendByte(6)
                 Case 23
