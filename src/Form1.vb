@@ -67,7 +67,7 @@ Public Class Form1
             ' the KML title column.
             .ComboBox1.Items.Clear()
             For i = 0 To numberofdatacolumns
-                .ComboBox1.Items.Add(columnheaderage(i))            'used for title column
+                .ComboBox1.Items.Add(columnheaders(i))            'used for title column
             Next
 
         End With
@@ -109,9 +109,9 @@ Public Class Form1
             ' The grid has numberofdatacolumns + 1 columns. Parsing, text export and the fixed KML
             ' and shapefile column numbers all index into this layout.
             For b = 0 To numberofdatacolumns         'column name may differ from column header name
-                .Columns.Add(columnnameage(b), columnheaderage(b))
+                .Columns.Add(columnnames(b), columnheaders(b))
                 .Columns(b).ReadOnly = True
-                .Columns(b).ToolTipText = columntooltipage(b)
+                .Columns(b).ToolTipText = columntooltips(b)
             Next
 
         End With
@@ -223,7 +223,7 @@ Public Class Form1
             ' Each dropped file opens in its own tab, in drop order.
             For Each file In files
                 OpenFileDialog1.FileName = file
-                Opendatafileage()             'function reads file and puts into selected tab
+                Opendatafile()             'function reads file and puts into selected tab
             Next
         End If
     End Sub
@@ -240,7 +240,7 @@ Public Class Form1
     ''' Reads the file named in OpenFileDialog1.FileName into a new tab. Drag-and-drop and the open
     ''' button both pass the path by setting that property first.
     ''' </summary>
-    Private Sub Opendatafileage()
+    Private Sub Opendatafile()
         Dim filestring As String
         Dim i As Integer
         Dim starloc As String, fileloc As String             'parsed file start location and filename
@@ -376,7 +376,7 @@ Public Class Form1
 
                             datagridobject.Rows.Item(columnindex).Cells(i).Value = CTypeDynamic(record, columnsorttype(i))      '.value puts converted data into data grid
                         Catch ex As Exception
-                            log_info_string = log_info_string & TabControl1.SelectedTab.Text & " Record " & (columnindex + 1).ToString & "," & columnheaderage(i) & ", " & ex.Message & vbCr
+                            log_info_string = log_info_string & TabControl1.SelectedTab.Text & " Record " & (columnindex + 1).ToString & "," & columnheaders(i) & ", " & ex.Message & vbCr
                             StatusLabel.Update()
                         End Try
 
@@ -449,13 +449,13 @@ Public Class Form1
             input_string = Replace(input_string, "N", " N")
             input_string = Replace(input_string, "E", " E")
             input_string = Replace(input_string, "W", " W")
-            Dim deg_dec_tring() As String
-            deg_dec_tring = Split(input_string, " ")
-            If deg_dec_tring.Count = 2 Then
-                If deg_dec_tring(1).Contains("S") Or deg_dec_tring(1).Contains("W") Then        'convert S and W to negative number
-                    input_string = "-" & deg_dec_tring(0)
+            Dim deg_dec_string() As String
+            deg_dec_string = Split(input_string, " ")
+            If deg_dec_string.Count = 2 Then
+                If deg_dec_string(1).Contains("S") Or deg_dec_string(1).Contains("W") Then        'convert S and W to negative number
+                    input_string = "-" & deg_dec_string(0)
                 Else
-                    input_string = deg_dec_tring(0)
+                    input_string = deg_dec_string(0)
                 End If
             Else
                 'format not recognized
@@ -556,7 +556,7 @@ Public Class Form1
     ''' Sends "Clear Memory" only when the confirmation returns OK and the port opens. The single
     ''' reply line is shown in the status label.
     ''' </summary>
-    Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Clear_File_Memory_Button.Click
+    Private Sub Clear_File_Memory_Button_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Clear_File_Memory_Button.Click
         Dim frep As DialogResult                            'verify clear file memory intent
 
         frep = Clear_Memory_Dialog.ShowDialog()
@@ -598,7 +598,7 @@ Public Class Form1
         OpenFileDialog1.Filter = "CSV Files (*.csv)|*.csv|Text Files (*.txt)|*.txt|All Files (*.*)|*.*"
         OpenFileDialog1.FileName = ""
         If OpenFileDialog1.ShowDialog() = Windows.Forms.DialogResult.OK Then
-            Opendatafileage()                      'function reads file and puts into selected tab
+            Opendatafile()                      'function reads file and puts into selected tab
 
 
         End If
@@ -624,8 +624,7 @@ Public Class Form1
         Dim title_column As Integer
         Dim j As Integer                                        'row index for csv export
         Dim col As Integer                                      'column index
-        Dim castedstring As Double              'nonzero when the checked field holds a usable value
-        Dim mystatic_tag_savefilename As String
+        Dim kml_latitude As Double              'nonzero when the checked field holds a usable value
 
 
         'load prior settings
@@ -728,13 +727,12 @@ Public Class Form1
                 End If
 
                 Try
-                    mystatic_tag_savefilename = SaveFileDialog1.FileName
                     mystream = New StreamWriter(SaveFileDialog1.FileName, False)         'create or overwrite existing file
                     'now write our header
                     For i = 0 To datagridobject.columncount - 2
-                        mystream.Write(columnheaderage(i) & delimiter)
+                        mystream.Write(columnheaders(i) & delimiter)
                     Next
-                    mystream.WriteLine(columnheaderage(datagridobject.columncount - 1))       'write last columns with only cr lf and not a comma
+                    mystream.WriteLine(columnheaders(datagridobject.columncount - 1))       'write last columns with only cr lf and not a comma
                     'takes all the values in the datagrid and writes them out in csv file
                     For j = 0 To datagridobject.rowcount - 1
                         For i = 0 To datagridobject.columncount - 2
@@ -800,28 +798,26 @@ Public Class Form1
                         ' The latitude decides whether a row gets a placemark. An empty cell, a
                         ' numeric zero, or one of the two zero-position texts skips it. Any other
                         ' text that is not a number counts as present.
-                        castedstring = 0                                        'skip record if field is not present or not a number
+                        kml_latitude = 0                                        'skip record if field is not present or not a number
                         If Not IsNothing(row.Cells(LATITUDE_COLUMN).Value) AndAlso row.Cells(LATITUDE_COLUMN).Value.ToString.Length > 0 Then                 'in case cell is empty
                             Try
-                                castedstring = CDbl(row.Cells(LATITUDE_COLUMN).Value)
+                                kml_latitude = CDbl(row.Cells(LATITUDE_COLUMN).Value)
                             Catch ex As Exception
                                 If row.Cells(LATITUDE_COLUMN).Value.ToString.Contains("0  0.0000'") Then
-                                    castedstring = 0
+                                    kml_latitude = 0
                                 ElseIf row.Cells(LATITUDE_COLUMN).Value.ToString.Contains("0 00' 0.00") Then
-                                    castedstring = 0
+                                    kml_latitude = 0
                                 Else
-                                    castedstring = 1
+                                    kml_latitude = 1
                                 End If
                             End Try
                         End If
-                        If castedstring <> 0 Then
+                        If kml_latitude <> 0 Then
                             mystream.WriteLine("  <Placemark>")
-                            Dim mystr As String
-                            Dim mystr2 As String
-                            Dim mystr3 As String
-                            mystr = ""
-                            mystr2 = " "            'latitude string 
-                            mystr3 = " "            'longitude string
+                            Dim latitude_string As String
+                            Dim longitude_string As String
+                            latitude_string = " "            'latitude string 
+                            longitude_string = " "            'longitude string
                             mycolor = 0
                             ' One Placemark is written across these columns. Column 0 opens the
                             ' description, columns 1 to 9 add lines to it, and columns 10 and 11
@@ -839,11 +835,11 @@ Public Class Form1
 
                                     'write description
                                     mystream.WriteLine("    <description>")
-                                    mystream.WriteLine("     " & columnheaderage(col) & "=" & row.Cells(col).Value)
+                                    mystream.WriteLine("     " & columnheaders(col) & "=" & row.Cells(col).Value)
                                 ElseIf col = 1 Then               'value compared with the threshold
                                     If Not IsNothing(row.Cells(col).Value) Then
                                         If row.Cells(col).Value.ToString <> "" Then
-                                            mystream.WriteLine("     " & columnheaderage(col) & "=" & row.Cells(col).Value)
+                                            mystream.WriteLine("     " & columnheaders(col) & "=" & row.Cells(col).Value)
                                             ' For example, a threshold of 2.5 makes 2.5 and 3.0
                                             ' green and 2.4 red. The cell's typed value is
                                             ' compared against a Double.
@@ -861,86 +857,86 @@ Public Class Form1
                                 ElseIf col = 2 Then
                                     If Not IsNothing(row.Cells(col).Value) Then
                                         If row.Cells(col).Value.ToString <> "" Then
-                                            mystream.WriteLine("     " & columnheaderage(col) & "=" & row.Cells(col).Value)
+                                            mystream.WriteLine("     " & columnheaders(col) & "=" & row.Cells(col).Value)
                                         End If
                                     End If
                                 ElseIf col = 3 Then
                                     If Not IsNothing(row.Cells(col).Value) Then
                                         If row.Cells(col).Value.ToString <> "" Then
-                                            mystream.WriteLine("     " & columnheaderage(col) & "=" & row.Cells(col).Value)
+                                            mystream.WriteLine("     " & columnheaders(col) & "=" & row.Cells(col).Value)
                                         End If
                                     End If
                                 ElseIf col = 4 Then
                                     If Not IsNothing(row.Cells(col).Value) Then
                                         If row.Cells(col).Value.ToString <> "" Then
-                                            mystream.WriteLine("     " & columnheaderage(col) & "=" & row.Cells(col).Value)
+                                            mystream.WriteLine("     " & columnheaders(col) & "=" & row.Cells(col).Value)
                                         End If
                                     End If
                                 ElseIf col = 5 Then
                                     If Not IsNothing(row.Cells(col).Value) Then
                                         If row.Cells(col).Value.ToString <> "" Then
-                                            mystream.WriteLine("     " & columnheaderage(col) & "=" & row.Cells(col).Value)
+                                            mystream.WriteLine("     " & columnheaders(col) & "=" & row.Cells(col).Value)
                                         End If
                                     End If
                                 ElseIf col = 6 Then
                                     If Not IsNothing(row.Cells(col).Value) Then
                                         If row.Cells(col).Value.ToString <> "" Then
-                                            mystream.WriteLine("     " & columnheaderage(col) & "=" & row.Cells(col).Value.ToString)
+                                            mystream.WriteLine("     " & columnheaders(col) & "=" & row.Cells(col).Value.ToString)
                                         End If
                                     End If
                                 ElseIf col = 7 Then
                                     If Not IsNothing(row.Cells(col).Value) Then
                                         If row.Cells(col).Value.ToString <> "" Then
-                                            mystream.WriteLine("     " & columnheaderage(col) & "=" & row.Cells(col).Value.ToString)
+                                            mystream.WriteLine("     " & columnheaders(col) & "=" & row.Cells(col).Value.ToString)
                                         End If
                                     End If
                                 ElseIf col = 8 Then
                                     If Not IsNothing(row.Cells(col).Value) Then
                                         If row.Cells(col).Value.ToString <> "" Then
-                                            mystream.WriteLine("     " & columnheaderage(col) & "=" & row.Cells(col).Value.ToString)
+                                            mystream.WriteLine("     " & columnheaders(col) & "=" & row.Cells(col).Value.ToString)
                                         End If
                                     End If
                                 ElseIf col = 9 Then
                                     If Not IsNothing(row.Cells(col).Value) Then
                                         If row.Cells(col).Value.ToString <> "" Then
-                                            mystream.WriteLine("     " & columnheaderage(col) & "=" & row.Cells(col).Value.ToString)
+                                            mystream.WriteLine("     " & columnheaders(col) & "=" & row.Cells(col).Value.ToString)
                                         End If
                                     End If
-                                ElseIf col = 10 Then                'latitude
+                                ElseIf col = LATITUDE_COLUMN Then                'latitude
                                     Try
-                                        mystr2 = row.Cells(col).Value
-                                        mystr2 = Convert_Data_2_Decimal(mystr2)
+                                        latitude_string = row.Cells(col).Value
+                                        latitude_string = Convert_Data_2_Decimal(latitude_string)
                                         ' A failed conversion places the point at 0.0 on that
                                         ' axis, after one message box per record.
-                                        If mystr2 = "-1" Then
+                                        If latitude_string = "-1" Then
                                             MsgBox("Error Processing Latitude on Record Number " & t.ToString)
-                                            mystr2 = "0.0"
+                                            latitude_string = "0.0"
                                         End If
                                     Catch ex As Exception
                                         MsgBox("Error Reading Latitude on Record Number " & t.ToString & "  " & ex.Message)
                                     End Try
-                                ElseIf col = 11 Then                'longitude
+                                ElseIf col = LONGITUDE_COLUMN Then                'longitude
                                     Try
-                                        mystr3 = row.Cells(col).Value
-                                        mystr3 = Convert_Data_2_Decimal(mystr3)
-                                        If mystr3 = "-1" Then
+                                        longitude_string = row.Cells(col).Value
+                                        longitude_string = Convert_Data_2_Decimal(longitude_string)
+                                        If longitude_string = "-1" Then
                                             MsgBox("Error Processing Longitude on Record Number " & t.ToString)
-                                            mystr3 = "0.0"
+                                            longitude_string = "0.0"
                                         End If
                                     Catch ex As Exception
                                         MsgBox("Error Reading Longitude on Record Number " & t.ToString & "  " & ex.Message)
                                     End Try
                                     ' Both original coordinate texts go into the description here,
                                     ' longitude before latitude.
-                                    mystream.WriteLine("     " & columnheaderage(col) & "=" & row.Cells(col).Value)
-                                    mystream.WriteLine("     " & columnheaderage(col - 1) & "=" & row.Cells(col - 1).Value)
-                                ElseIf col = 12 Then                'acceleration
-                                    mystream.WriteLine("     " & columnheaderage(col) & "=" & row.Cells(col).Value.ToString)
+                                    mystream.WriteLine("     " & columnheaders(col) & "=" & row.Cells(col).Value)
+                                    mystream.WriteLine("     " & columnheaders(col - 1) & "=" & row.Cells(col - 1).Value)
+                                ElseIf col = 12 Then                'GPS accuracy
+                                    mystream.WriteLine("     " & columnheaders(col) & "=" & row.Cells(col).Value.ToString)
                                     ' For example, a column 12 value of 111325 gives radius_y =
                                     ' 1.0. At latitude 60, cos is 0.5, so the longitude radius is
-                                    ' 2.0, which widens the circle east-west. mystr2 is a string
-                                    ' and is converted to Double implicitly.
-                                    radius_of_curvature = (row.Cells(col).Value / 111325) / Math.Cos(mystr2 * Math.PI / 180)
+                                    ' 2.0, which widens the circle east-west. latitude_string is a
+                                    ' string and is converted to Double implicitly.
+                                    radius_of_curvature = (row.Cells(col).Value / 111325) / Math.Cos(latitude_string * Math.PI / 180)
                                     Dim radius_y As Double                                                    'radius in the y (lattitude) direction
 
                                     radius_y = row.Cells(col).Value / 111325
@@ -955,7 +951,7 @@ Public Class Form1
                                     mystream.WriteLine("     <MultiGeometry>")
                                     mystream.WriteLine("       <Point>")
                                     ' KML coordinates are longitude first, then latitude.
-                                    mystream.WriteLine("         <coordinates>" & mystr3 & "," & mystr2 & ",0</coordinates>")
+                                    mystream.WriteLine("         <coordinates>" & longitude_string & "," & latitude_string & ",0</coordinates>")
                                     mystream.WriteLine("       </Point>")
                                     If kml = True Then                              'should we generate a linestring?
                                         mystream.WriteLine("      <LineString>")
@@ -964,11 +960,11 @@ Public Class Form1
                                         mystream.WriteLine("        <coordinates>")
 
                                         ' Stepping 0 to 360 by 10 gives 37 points. The first and
-                                        ' last coincide, which closes the ring. mystr3 and mystr2
-                                        ' are strings, but + with a Double makes VB add them
-                                        ' numerically instead of concatenating.
+                                        ' last coincide, which closes the ring. longitude_string and
+                                        ' latitude_string are strings, but + with a Double makes VB
+                                        ' add them numerically instead of concatenating.
                                         For counter = 0 To 360 Step 10                                                  'write circle about the origin (lon, lat)
-                                            mystream.WriteLine("          " & (mystr3 + radius_of_curvature * Math.Cos(counter * Math.PI / 180)).ToString & "," & (mystr2 + radius_y * Math.Sin(counter * Math.PI / 180)).ToString & ",0")
+                                            mystream.WriteLine("          " & (longitude_string + radius_of_curvature * Math.Cos(counter * Math.PI / 180)).ToString & "," & (latitude_string + radius_y * Math.Sin(counter * Math.PI / 180)).ToString & ",0")
                                         Next counter
 
                                         mystream.WriteLine("        </coordinates>")
@@ -1009,7 +1005,7 @@ Public Class Form1
                 Dim shpheader() As Byte                                      'shape file header
                 Dim t2 As String
                 Dim i2 As Integer
-                Dim ylow, xlow, num2 As Double
+                Dim ylow, xlow, shp_latitude As Double
                 Dim minx, maxx, miny, maxy As Double
                 Dim md As Integer                                       'column index for each data field in dbf file 
                 Dim recordnumber As Integer
@@ -1124,24 +1120,24 @@ Public Class Form1
                 For Each row As DataGridViewRow In datagridobject.rows
                     StatusLabel.Text = "Processing Record " & recordnumber.ToString
                     StatusLabel.Update()
-                    num2 = 0
+                    shp_latitude = 0
                     ' Column 10 decides whether a row is written. An empty cell, a numeric zero,
                     ' or one of the two zero-position texts skips the row. Any other text that is
                     ' not a number counts as present.
-                    If Not IsNothing(row.Cells(10).Value) AndAlso row.Cells(10).Value.ToString.Length > 0 Then                 'in case cell is empty
+                    If Not IsNothing(row.Cells(LATITUDE_COLUMN).Value) AndAlso row.Cells(LATITUDE_COLUMN).Value.ToString.Length > 0 Then                 'in case cell is empty
                         Try
-                            num2 = CDbl(row.Cells(10).Value)
+                            shp_latitude = CDbl(row.Cells(LATITUDE_COLUMN).Value)
                         Catch ex As Exception
-                            If row.Cells(10).Value.ToString.Contains("0  0.0000'") Then
-                                num2 = 0
-                            ElseIf row.Cells(10).Value.ToString.Contains("0 00' 0.00") Then
-                                num2 = 0
+                            If row.Cells(LATITUDE_COLUMN).Value.ToString.Contains("0  0.0000'") Then
+                                shp_latitude = 0
+                            ElseIf row.Cells(LATITUDE_COLUMN).Value.ToString.Contains("0 00' 0.00") Then
+                                shp_latitude = 0
                             Else
-                                num2 = 1
+                                shp_latitude = 1
                             End If
                         End Try
                     End If
-                    If num2 <> 0 Then
+                    If shp_latitude <> 0 Then
 
                         ' Grows the array by exactly one point record of 28 bytes, filling indexes
                         ' shape_file_index through shape_file_index + 27.
@@ -1159,10 +1155,10 @@ Public Class Form1
                         For col = 0 To numberofdatacolumns
                             ' Latitude and longitude go into the dbf as decimal-degree text from
                             ' Convert_Data_2_Decimal, not as the grid shows them.
-                            If col = 10 Then
+                            If col = LATITUDE_COLUMN Then
                                 t2 = row.Cells(col).Value
                                 t2 = Convert_Data_2_Decimal(t2)
-                            ElseIf col = 11 Then
+                            ElseIf col = LONGITUDE_COLUMN Then
                                 t2 = row.Cells(col).Value
                                 t2 = Convert_Data_2_Decimal(t2)
                             Else
@@ -1213,7 +1209,7 @@ Public Class Form1
 
                         ' x is longitude from column 11 and y is latitude from column 10, written
                         ' in that order. The string result is converted to Double implicitly.
-                        xlow = Convert_Data_2_Decimal(row.Cells(11).Value)
+                        xlow = Convert_Data_2_Decimal(row.Cells(LONGITUDE_COLUMN).Value)
                         If minx > xlow Then
                             minx = xlow
                         End If
@@ -1226,7 +1222,7 @@ Public Class Form1
                             shape_file_index = shape_file_index + 1
                         Next
 
-                        ylow = Convert_Data_2_Decimal(row.Cells(10).Value)
+                        ylow = Convert_Data_2_Decimal(row.Cells(LATITUDE_COLUMN).Value)
                         If miny > ylow Then
                             miny = ylow
                         End If
@@ -1353,9 +1349,7 @@ Public Class Form1
                 StatusLabel.Text = ""
 
                 ' recordnumber started at 1, so the number written is one less.
-                Dim t4 As Integer
-                t4 = recordnumber - 1
-                MsgBox(t4.ToString & " Records Written to " & SaveFileDialog1.FileName)
+                MsgBox((recordnumber - 1).ToString & " Records Written to " & SaveFileDialog1.FileName)
             End If
 
         End If

@@ -1,5 +1,3 @@
-Imports System.Runtime.InteropServices.Marshal
-
 Module Module1
     Public log_info_string As String
 
@@ -29,9 +27,9 @@ Module Module1
     ''' numberofdatacolumns is the last index, not a count, so each array holds 13 entries, 0 to 12.
     ''' These bounds are fixed when the module starts.
     ''' </summary>
-    Public columnheaderage(numberofdatacolumns) As String
-    Public columnnameage(numberofdatacolumns) As String
-    Public columntooltipage(numberofdatacolumns) As String
+    Public columnheaders(numberofdatacolumns) As String
+    Public columnnames(numberofdatacolumns) As String
+    Public columntooltips(numberofdatacolumns) As String
     Public dbf_field_length(numberofdatacolumns) As Integer
     Public dbf_field_name(numberofdatacolumns) As String
     Public columnsorttype(numberofdatacolumns) As System.Type
@@ -90,47 +88,47 @@ Module Module1
     End Function
 '/*-------------------------------------------------------*/
     Public Sub Initialize_vars()
-        columnheaderage(0) = "Record Number"
-        columnheaderage(1) = "Measured Value"
-        columnheaderage(2) = "Entrance Angle"
-        columnheaderage(3) = "Observation Angle"
-        columnheaderage(4) = "CIE1931 X"
-        columnheaderage(5) = "CIE1931 Y"
-        columnheaderage(6) = "Date-Time"
-        columnheaderage(7) = "Comment"
-        columnheaderage(8) = "Temperature"
-        columnheaderage(9) = "Humidity"
-        columnheaderage(LATITUDE_COLUMN) = "Latitude"
-        columnheaderage(LONGITUDE_COLUMN) = "Longitude"
-        columnheaderage(12) = "GPS Accuracy"
+        columnheaders(0) = "Record Number"
+        columnheaders(1) = "Measured Value"
+        columnheaders(2) = "Entrance Angle"
+        columnheaders(3) = "Observation Angle"
+        columnheaders(4) = "CIE1931 X"
+        columnheaders(5) = "CIE1931 Y"
+        columnheaders(6) = "Date-Time"
+        columnheaders(7) = "Comment"
+        columnheaders(8) = "Temperature"
+        columnheaders(9) = "Humidity"
+        columnheaders(LATITUDE_COLUMN) = "Latitude"
+        columnheaders(LONGITUDE_COLUMN) = "Longitude"
+        columnheaders(12) = "GPS Accuracy"
 
-        columnnameage(0) = "Rec_Num"
-        columnnameage(1) = "Meas_Val"
-        columnnameage(2) = "Ent_Ang"
-        columnnameage(3) = "Obs_Ang"
-        columnnameage(4) = "CIE_X"
-        columnnameage(5) = "CIE_Y"
-        columnnameage(6) = "Date_Time"
-        columnnameage(7) = "Comment"
-        columnnameage(8) = "Temperature"
-        columnnameage(9) = "Humidity"
-        columnnameage(LATITUDE_COLUMN) = "Latitude"
-        columnnameage(LONGITUDE_COLUMN) = "Longitude"
-        columnnameage(12) = "Accuracy"
+        columnnames(0) = "Rec_Num"
+        columnnames(1) = "Meas_Val"
+        columnnames(2) = "Ent_Ang"
+        columnnames(3) = "Obs_Ang"
+        columnnames(4) = "CIE_X"
+        columnnames(5) = "CIE_Y"
+        columnnames(6) = "Date_Time"
+        columnnames(7) = "Comment"
+        columnnames(8) = "Temperature"
+        columnnames(9) = "Humidity"
+        columnnames(LATITUDE_COLUMN) = "Latitude"
+        columnnames(LONGITUDE_COLUMN) = "Longitude"
+        columnnames(12) = "Accuracy"
 
-        columntooltipage(0) = "Record Number"
-        columntooltipage(1) = "Measured Value"
-        columntooltipage(2) = "Entrance Angle"
-        columntooltipage(3) = "Observation Angle"
-        columntooltipage(4) = "CIE1931 X"
-        columntooltipage(5) = "CIE1931 Y"
-        columntooltipage(6) = "Date-Time"
-        columntooltipage(7) = "Comment"
-        columntooltipage(8) = "Temperature"
-        columntooltipage(9) = "Humidity"
-        columntooltipage(LATITUDE_COLUMN) = "Latitude"
-        columntooltipage(LONGITUDE_COLUMN) = "Longitude"
-        columntooltipage(12) = "GPS Accuracy"
+        columntooltips(0) = "Record Number"
+        columntooltips(1) = "Measured Value"
+        columntooltips(2) = "Entrance Angle"
+        columntooltips(3) = "Observation Angle"
+        columntooltips(4) = "CIE1931 X"
+        columntooltips(5) = "CIE1931 Y"
+        columntooltips(6) = "Date-Time"
+        columntooltips(7) = "Comment"
+        columntooltips(8) = "Temperature"
+        columntooltips(9) = "Humidity"
+        columntooltips(LATITUDE_COLUMN) = "Latitude"
+        columntooltips(LONGITUDE_COLUMN) = "Longitude"
+        columntooltips(12) = "GPS Accuracy"
 
         columnsorttype(0) = GetType(Integer)
         columnsorttype(1) = GetType(Double)
@@ -188,7 +186,7 @@ Module Module1
     ''' </summary>
     Public Function Read_Last_Serial_Port()
 
-        Dim ftpint_file$ = app_data_files_location & "\serial_port.txt"
+        Dim serial_port_file$ = app_data_files_location & "\serial_port.txt"
         Dim success As Boolean = False
         Com_Port_Dialog.Label2.Text = " "  'clear the port not available message
 
@@ -201,8 +199,8 @@ Module Module1
             Com_Port_Dialog.Com_Port_List.Items.Add(portname)
         Next
 
-        If My.Computer.FileSystem.FileExists(ftpint_file) = True Then
-            Using MyReader As New Microsoft.VisualBasic.FileIO.TextFieldParser(ftpint_file)
+        If My.Computer.FileSystem.FileExists(serial_port_file) = True Then
+            Using MyReader As New Microsoft.VisualBasic.FileIO.TextFieldParser(serial_port_file)
                 MyReader.TextFieldType = FileIO.FieldType.Delimited
                 MyReader.SetDelimiters(",")
                 Dim currentRow() As String

@@ -60,7 +60,7 @@ Public Class ExportTests
         Dim written = Rows()
 
         Dim lines = File.ReadAllLines(saved)
-        Assert.Equal(String.Join(";", columnheaderage), lines(0))
+        Assert.Equal(String.Join(";", columnheaders), lines(0))
         Assert.Equal("2;2.4;88.76;0.2;0.312;0.318;" & written(1)(6).ToString & ";Sign B;22;41;45 07.4040'N;122 39.2580'W;8", lines(2))
 
         Answer(Choose(saved))
