@@ -99,9 +99,9 @@ Public Class Firmware_Update
     Public Const UPPER_BYTE_MASK As Integer = &HFF0000
     Public Const ROW_START_MASK As Integer = &HFFFF00
     Public Const HEX_LINE_MASK As Integer = &HFFFFF0
-    Public Const UPPER_BYTE_MASK2 As Integer = &H1FF0000
+    Public Const UPPER_ADDRESS_MASK As Integer = &H1FF0000
 
-    Public s1, s2 As String
+    Public firmware_files_location, zip_filename As String
 
 
     Private Sub OpenFirmwareUpdateFileToolStripMenuItem_Click(ByVal sender As Object, ByVal e As EventArgs)
@@ -162,15 +162,14 @@ Public Class Firmware_Update
 
         DataArray(0) = 0
         DataArray(1) = 0
-        Dim Data As Integer
         ' The send result is ignored, so this always returns 1.
-        Data = SendPacket(PicBootS.PortHandle, DataArray(0), 2)
+        SendPacket(PicBootS.PortHandle, DataArray(0), 2)
 
         Return 1
 
     End Function
     Public Function EraseRangeDevMem(ByVal AddrL As Integer, ByVal AddrH As Integer) As Int16
-        Dim byteToErase As Byte
+        Dim blocksToErase As Byte
         Dim result As Int16
         ' Clearing AbortFlag to 0 while the loop runs ends it with -100.
         AbortFlag = 1
@@ -184,18 +183,18 @@ Public Class Firmware_Update
             ' The erase count per call is capped at 255 because ErasePIC takes a Byte. With a
             ' 1024-byte erase block, 2 bytes per address and a range of 0x000 to 0x3FF, this gives
             ' 1024 × 2 / 1024 = 2 blocks, and Addr then advances 512 × 2 = 1024.
-            byteToErase = Math.Min(Math.Ceiling(((AddrH - Addr + 1) * PicBootS.DevBytesPerAddr) / PicBootS.DeviceErsBlock), 255)
-            If byteToErase > 255 Then
-                byteToErase = 255
+            blocksToErase = Math.Min(Math.Ceiling(((AddrH - Addr + 1) * PicBootS.DevBytesPerAddr) / PicBootS.DeviceErsBlock), 255)
+            If blocksToErase > 255 Then
+                blocksToErase = 255
             End If
 
-            result = ErasePIC(PicBootS.PortHandle, Addr, byteToErase, 5)
+            result = ErasePIC(PicBootS.PortHandle, Addr, blocksToErase, 5)
 
 
             If result < 0 Then
                 Return result
             Else
-                Addr += (PicBootS.DeviceErsBlock / PicBootS.DevBytesPerAddr) * byteToErase
+                Addr += (PicBootS.DeviceErsBlock / PicBootS.DevBytesPerAddr) * blocksToErase
             End If
             RichTextBox1.Text += "Erasing: " & Hex(Addr) & vbLf
         End While
@@ -253,9 +252,9 @@ Public Class Firmware_Update
         ReceiveData(1) = 2
 
 
-        Dim Ret3 As Int16
-        Ret3 = SendGetPacket(PicBootS.PortHandle, ReceiveData(0), 2, 10, 1)
-        If Ret3 <= 0 Then
+        Dim result As Int16
+        result = SendGetPacket(PicBootS.PortHandle, ReceiveData(0), 2, 10, 1)
+        If result <= 0 Then
             Return 0
         End If
         ' Version bytes come from reply bytes 3 and 2: 1 and 4 give "v1.4". A failed exchange
@@ -273,14 +272,13 @@ Public Class Firmware_Update
     ''' </summary>
     Public Function GetSetting(ByVal INISection As String, ByVal INIKey As String) As String
 
-        Dim Length As Integer
         Dim Item As String
 
         'clear the string and reserve extra space for the value to be read from the ini file
         Item = "                                                      "
 
         Try
-            Length = GetPrivateProfileString(INISection, INIKey, "", Item, 20, "bin\INIT.INI")
+            GetPrivateProfileString(INISection, INIKey, "", Item, 20, "bin\INIT.INI")
             GetSetting = Mid(Item, 1, InStr(1, Item, vbNullChar) - 1)
 
         Catch ex As Exception
@@ -338,13 +336,13 @@ Public Class Firmware_Update
         Dim RecordType As Byte '//Address or EOF Record
         Dim Index As Int16
         Dim i As Int16
-        Dim ret2 As Int16
+        Dim result As Int16
 
-        ret2 = ValidateHEXFile(InHEXFile)
-        If ret2 < 0 Then
-            MsgBox("Invalid HEX File = " & ret2)
-            ret2 = -1
-            Return ret2
+        result = ValidateHEXFile(InHEXFile)
+        If result < 0 Then
+            MsgBox("Invalid HEX File = " & result)
+            result = -1
+            Return result
         End If
 
         Dim ProgMemWriter As System.IO.StreamWriter = Nothing
@@ -419,7 +417,7 @@ Public Class Firmware_Update
                 ' Upper address bits select the output: 0x0123AB gives 1 for program memory,
                 ' 0xFE0000 gives 254, 0x1F00000 gives 496. Values from 256 to 495 and above 496
                 ' match no case and are dropped.
-                extAddress = (CurHexData(PMIndex).address And UPPER_BYTE_MASK2) / &H10000
+                extAddress = (CurHexData(PMIndex).address And UPPER_ADDRESS_MASK) / &H10000
 
 
                 Select Case extAddress
@@ -565,12 +563,12 @@ Public Class Firmware_Update
             If Not IsNothing(ProgMemWriter) Then ProgMemWriter.Close()
             If Not IsNothing(EEDataWriter) Then EEDataWriter.Close()
             If Not IsNothing(ConfigWriter) Then ConfigWriter.Close()
-            ret2 = -1
+            result = -1
             Me.Close()
         End Try
 
 
-        Return ret2
+        Return result
     End Function
 
     ''' <summary>
@@ -690,16 +688,11 @@ ExitLoop:
         Dim TotalBytesToDevice As Int16
 
         Dim outList(256) As Byte
-        Dim result_str As Boolean
-        Dim WrTotVers As String
-        Dim TotNumBytes As Int16
+        Dim dataByte As String
 
-        result_str = True
         Dim WritePIC_OK = True
 
         TotalBytesToDevice = 0
-
-        TotNumBytes = BlockSize / 16
 
         InReader = My.Computer.FileSystem.OpenTextFileReader(app_data_files_location & "\" & InFile)
         AbortFlag = 1
@@ -738,17 +731,17 @@ ExitLoop:
                 bpic.BootAddr = (Val("&H" & Mid(Data, 1, 6) & "&") And FULL_ADDRESS_MASK) \ BytsPerAddr
                 datAddr = 0
                 NumBytes = 0
-                WrTotVers = Mid(Data, (datAddr * 3) + 7 + 1, 2)
-                While WrTotVers <> ""
+                dataByte = Mid(Data, (datAddr * 3) + 7 + 1, 2)
+                While dataByte <> ""
                     If PicBootS.AESEnable Then
-                        outList(NumBytes) = Val("&H" & WrTotVers)
+                        outList(NumBytes) = Val("&H" & dataByte)
                         NumBytes += 1
                     Else
                         ' Without AES only bytes 0 and 1 of each group of four are sent, 8 of 16
                         ' per line. With AES every byte is sent.
                         If (((datAddr + 2) Mod 4) = 0) Or (((datAddr + 1) Mod 4) = 0) Then
                         Else
-                            outList(NumBytes) = Val("&H" & WrTotVers)
+                            outList(NumBytes) = Val("&H" & dataByte)
                             NumBytes += 1
                         End If
                     End If
@@ -756,30 +749,30 @@ ExitLoop:
 
                     datAddr += 1
 
-                    WrTotVers = Mid(Data, (datAddr * 3) + 7 + 1, 2)
+                    dataByte = Mid(Data, (datAddr * 3) + 7 + 1, 2)
                 End While
                 bpic.BootDatLen = NumBytes
             ElseIf BCom = 7 Then 'found CODE_FLASH
                 bpic.BootAddr = (Val("&H" & Mid(Data, 1, 7) & "&") And FULL_ADDRESS_MASK) \ BytsPerAddr
                 datAddr = 0
                 NumBytes = 0
-                WrTotVers = Mid(Data, (datAddr * 3) + 9, 2)
-                While WrTotVers <> ""
+                dataByte = Mid(Data, (datAddr * 3) + 9, 2)
+                While dataByte <> ""
                     If PicBootS.AESEnable Then
-                        outList(NumBytes) = Val("&H" & WrTotVers)
+                        outList(NumBytes) = Val("&H" & dataByte)
                         NumBytes += 1
                     Else
                         ' Without AES only byte 0 of each group of four is sent, 4 of 16 per line.
                         If ((datAddr + 3) Mod 4 = 0) Or ((datAddr + 2) Mod 4 = 0) Or ((datAddr + 1) Mod 4) = 0 Then
                             'ignore every 4th byte
                         Else
-                            outList(NumBytes) = Val("&H" & WrTotVers)
+                            outList(NumBytes) = Val("&H" & dataByte)
                             NumBytes += 1
                         End If
                     End If
                     datAddr += 1
 
-                    WrTotVers = Mid(Data, (datAddr * 3) + 9, 2)
+                    dataByte = Mid(Data, (datAddr * 3) + 9, 2)
                 End While
                 bpic.BootDatLen = NumBytes
             Else
@@ -1065,20 +1058,20 @@ ExitLoop:
 
         End While
 
-        s1 = FileName.Substring(0, sl)
-        s2 = FileName.Substring(sl + 1, FileName.Length - sl - 1)
+        firmware_files_location = FileName.Substring(0, sl)
+        zip_filename = FileName.Substring(sl + 1, FileName.Length - sl - 1)
 
 
         ' Both names come from the zip name: fw.zip gives fw.pdb and fw.bin, read from the
         ' extraction folder.
-        pdb_filename = Replace(s2, ".zip", ".pdb")
-        bin_filename = Replace(s2, ".zip", ".bin")
+        pdb_filename = Replace(zip_filename, ".zip", ".pdb")
+        bin_filename = Replace(zip_filename, ".zip", ".bin")
 
         If My.Computer.FileSystem.DirectoryExists(app_data_files_location) = False Then
             My.Computer.FileSystem.CreateDirectory(app_data_files_location)
         End If
 
-        My.Computer.FileSystem.WriteAllText(app_data_files_location & "\firmware_files_location.txt", s1, False)
+        My.Computer.FileSystem.WriteAllText(app_data_files_location & "\firmware_files_location.txt", firmware_files_location, False)
 
         ' Shell returns without waiting for unzip.exe, so the extracted .pdb is only read after
         ' the command exchange and sleeps below, about seven seconds later.
@@ -1226,7 +1219,6 @@ ExitLoop:
                         ' 84 padding bytes.
                         If ((j * 128) + i) >= file_lengths(k) Then 'This stops us from doin array out of bounds stuff                    
                             sendArray(i) = 255
-                            packet(i + 3) = sendArray(i)
                         Else
 
                             sendArray(i) = pdb_bytes(file_data_start(k) + (j * 128) + i)
