@@ -41,9 +41,9 @@ Public Class KML_Options
                 ' "Pass Threshold=" is 15 characters, so startpos lands on the first digit of the
                 ' last such entry.
                 Dim startpos As Integer = content.LastIndexOf("Pass Threshold=") + 15
-                Dim testaccuracystring As String = content.Substring(startpos)
+                Dim thresholdstring As String = content.Substring(startpos)
                 ' Keeps only the rest of that line, since each value was written with WriteLine.
-                Dim ts() As String = Split(testaccuracystring, vbNewLine)
+                Dim ts() As String = Split(thresholdstring, vbNewLine)
                 NumericUpDown1.Value = Convert.ToDecimal(ts(0))
 
 

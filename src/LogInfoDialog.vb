@@ -8,7 +8,7 @@ Public Class LogInfoDialog
         DialogResult = Windows.Forms.DialogResult.Cancel
         Me.Close()
     End Sub
-    Private Sub Dialog1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub LogInfoDialog_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         ' The log is copied in once on load, so entries added later show only when the dialog is
         ' reopened.
         RichTextBox1.Text = log_info_string
